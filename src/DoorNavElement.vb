@@ -2,7 +2,7 @@ Option Strict On
 Option Explicit On
 
 
-Imports ISH.BLL.Baudoku
+Imports TORTERIO.BLL.Baudoku
 Imports RKVView.BLL.RKVViewObjects
 
 
@@ -77,7 +77,7 @@ Public Class DoorNavElement
         End If
     End Function
 
-    Public Function ContainsCam(cam As ISH.ISH2DEngine.ISHGraphObjects.ISHGBase) As Boolean
+    Public Function ContainsCam(cam As TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGBase) As Boolean
         If Not cam Is Nothing Then
             Return Me.ContainsCam(cam.RKVId)
         Else

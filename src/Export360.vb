@@ -249,8 +249,8 @@ Public Class Export360
               End If
 
               'Hotspots in die Szene schreiben
-              If hotSpots?.Count > 0 Then
-                For Each item In hotSpots
+              If hotSpots?.Count > 0 OrElse fotoMangel.Count > 0 Then
+                For Each item In hotSpots.Concat(fotoMangel)
                   Dokumentation360.AddHotSpotToScenesJS(ds, scenesJsonData, processedSymbols, item, imgFolder, pVi, processedIds, xmlDoc, offlinePlanData, exportedSymbols, dest360ImageName, foto)
                 Next
               End If

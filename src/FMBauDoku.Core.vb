@@ -1,19 +1,19 @@
 Imports System.Data
-Imports ISH.BLL
-Imports ISH.ISH2DEngine.Math
-Imports ISH.XMLStructure
-Imports ISH.BLL.Baudoku
+Imports TORTERIO.BLL
+Imports TORTERIO.TORTERIO2DEngine.Math
+Imports TORTERIO.XMLStructure
+Imports TORTERIO.BLL.Baudoku
 Imports DOX.Framework.Core.DataElements
 Imports DOX.Framework.Core
 Imports Newtonsoft.Json
-Imports ISH.BLL.WebApiBase
+Imports TORTERIO.BLL.WebApiBase
 Imports Secure.Interface
 
 
 Public Class FMBauDokuCore : Inherits FMBauDoku
 
 
-    Public Shared Function GetDoxJumpPoints(ds As ISHDataSource) As Dictionary(Of String, String)
+    Public Shared Function GetDoxJumpPoints(ds As TORTERIODataSource) As Dictionary(Of String, String)
         Dim Dict = New Dictionary(Of String, String)
         Dim DtAssigns As DataTable = SelectAssign(ds, FixedGUIDs.BAUDOK_JumpPointAssignType)
         If DtAssigns?.Rows.Count > 0 Then
@@ -28,7 +28,7 @@ Public Class FMBauDokuCore : Inherits FMBauDoku
         Return Dict
     End Function
 
-    Public Shared Function GetDoxPositions(ds As ISHDataSource, dokuinfo As Doku360Info) As List(Of Cam360)
+    Public Shared Function GetDoxPositions(ds As TORTERIODataSource, dokuinfo As Doku360Info) As List(Of Cam360)
         Dim doxPositions = New List(Of Cam360)
         ' Without a DWF name no query runs and the list stays empty.
         If dokuinfo.DWFName <> "" Then
@@ -50,7 +50,7 @@ End Class
 Public Class Web
 
     <WebFunction("baudoku")>
-    Public Shared Function GetHotSpots(ds As ISHDataSource, currentCamID As String,
+    Public Shared Function GetHotSpots(ds As TORTERIODataSource, currentCamID As String,
                                        currentFotoID As Integer,
                                        current360DokuInfo As Doku360Info, atvStatus As List(Of Integer), art As List(Of Guid),
                                        firma As List(Of Integer), projectNr As String,
@@ -144,17 +144,17 @@ Public Class Web
         ' it.
         If FMCommon.IsSomething(tmpArt) Then
             artGuid = New Guid(tmpArt)
-            If art?.Count > 0 AndAlso Not art.Contains(artGuid) Then
+            If If(art?.Count, 0) > 0 AndAlso Not art.Contains(artGuid) Then
                 Return False
             End If
         End If
         ' DBNull values were replaced by -1 above, so a defect without a value is dropped whenever
         ' that filter list is non-empty. An empty or missing list disables the filter.
-        If atvStatus?.Count > 0 AndAlso Not atvStatus.Contains(atvStatusValue) Then
+        If If(atvStatus?.Count, 0) > 0 AndAlso Not atvStatus.Contains(atvStatusValue) Then
             Return False
         End If
 
-        If firma?.Count > 0 AndAlso Not firma.Contains(firmaValue) Then
+        If If(firma?.Count, 0) > 0 AndAlso Not firma.Contains(firmaValue) Then
             Return False
         End If
 
@@ -175,13 +175,13 @@ Public Class Web
         Return True
     End Function
 
-    Public Shared Function GetHotSpots(currentCam As ISH.ISH2DEngine.ISHGraphObjects.ISHGBase,
+    Public Shared Function GetHotSpots(currentCam As TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGBase,
                                        current360DokuInfo As Doku360Info) As List(Of HotSpot)
         Return New List(Of HotSpot)
     End Function
 
     <WebFunction("baudoku")>
-    Public Shared Function Get360DokuMaengelPositionOnline(ds As ISHDataSource, security As SecurityProviderBase,
+    Public Shared Function Get360DokuMaengelPositionOnline(ds As TORTERIODataSource, security As SecurityProviderBase,
                                                            atvStatus As List(Of Integer), projectNr As List(Of Integer),
                                                            art As List(Of Guid),
                                                            firma As List(Of Integer),
@@ -240,7 +240,7 @@ Public Class Web
                         ' positions, with plan coordinates mapped through the view.
                         If Not internalResult.Positions.ContainsKey(posDR("POS_UID").ToString) Then
                             Dim mp = New JsonMangelPosition(posDR, True, , FMBauDoku.MangelPosRefType.view)
-                            Dim planPoint As ISH.ISHGeometrics.ISHPoint = viewObj.GetPlanPoint(New ISH.ISHGeometrics.ISHPoint(mp.X, mp.Y))
+                            Dim planPoint As TORTERIO.TORTERIOGeometrics.TORTERIOPoint = viewObj.GetPlanPoint(New TORTERIO.TORTERIOGeometrics.TORTERIOPoint(mp.X, mp.Y))
                             mp.PlanX = planPoint.X
                             mp.PlanY = planPoint.Y
                             internalResult.Positions.Add(posDR("POS_UID").ToString, mp)
