@@ -314,14 +314,14 @@ Namespace TORTERIO.TORTERIO2DEngine.TORTERIODocuments
         Public Property LayerManager As New LayerManager
         Public Property GeomGroupDefinitions As New TORTERIOCollections.TORTERIOHashArrayList
         ''' <summary>Nesting depth of SuspendAE; while above 0 the drawing is not refreshed.</summary>
-        Public ReadOnly Property SuspendCount As Integer
+        Private suspendCount As Integer
 
         Public Sub SuspendAE()
-            _SuspendCount += 1
+            suspendCount += 1
         End Sub
 
         Public Sub ResumeAE()
-            _SuspendCount -= 1
+            suspendCount -= 1
         End Sub
 
         Public Sub RemoveGraphObject(key As String)
