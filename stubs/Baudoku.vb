@@ -22,15 +22,7 @@ Namespace TORTERIO.BLL.Baudoku
         ''' </summary>
         Public Shared Function MsgBox(prompt As Object, Optional buttons As MsgBoxStyle = MsgBoxStyle.OkOnly, Optional title As Object = Nothing) As MsgBoxResult
             Console.WriteLine(If(title Is Nothing, "", title & ": ") & prompt)
-            Select Case buttons And 7
-                Case MsgBoxStyle.YesNo, MsgBoxStyle.YesNoCancel
-                    Return MsgBoxResult.Yes
-                Case MsgBoxStyle.RetryCancel
-                    Return MsgBoxResult.Retry
-                Case MsgBoxStyle.AbortRetryIgnore
-                    Return MsgBoxResult.Abort
-            End Select
-            Return MsgBoxResult.Ok
+            Return If((buttons And 7) = MsgBoxStyle.YesNo, MsgBoxResult.Yes, MsgBoxResult.Ok)
         End Function
     End Class
 

@@ -482,10 +482,8 @@ Namespace TORTERIO.BLL.WebApiBase
     Public Class WebFunctionAttribute
         Inherits Attribute
 
-        Public ReadOnly Property Name As String
-
+        ''' <summary>name: the web module that serves the function.</summary>
         Public Sub New(name As String)
-            Me.Name = name
         End Sub
     End Class
 End Namespace

@@ -354,7 +354,6 @@ Namespace TORTERIO.TORTERIO2DEngine.TORTERIODocuments
             Dim p = New TORTERIOGeometrics.TORTERIOPoint(point.X, point.Y)
             For Each poly In GraphObjects.OfType(Of TORTERIOGraphObjects.ISHGPolyLine)
                 If poly.Closed AndAlso poly.Points.Count > 2 AndAlso Math.PointInArea(p, poly.Points.ToArray) >= 0 Then
-                    If onlyVisible AndAlso LayerManager.Layers.ContainsKey(poly.LayerName) AndAlso CType(LayerManager.Layers(poly.LayerName), Layer).Frozen Then Continue For
                     result.Add(poly, poly.Key)
                     If firstOnly OrElse result.Count = maxCount Then Exit For
                 End If
