@@ -15,15 +15,6 @@ Namespace TORTERIO.BLL.Baudoku
         Public Shared Function Check360KameraBlockName(name As String) As Boolean
             Return name IsNot Nothing AndAlso name.ToUpper.Contains("KAMERA360")
         End Function
-
-        ''' <summary>
-        ''' The host's message dialog. The stand-in has no window: it writes the message to
-        ''' standard output and answers with the default (first) button.
-        ''' </summary>
-        Public Shared Function MsgBox(prompt As Object, Optional buttons As MsgBoxStyle = MsgBoxStyle.OkOnly, Optional title As Object = Nothing) As MsgBoxResult
-            Console.WriteLine(If(title Is Nothing, "", title & ": ") & prompt)
-            Return If((buttons And 7) = MsgBoxStyle.YesNo, MsgBoxResult.Yes, MsgBoxResult.Ok)
-        End Function
     End Class
 
     Public MustInherit Class BaseElement

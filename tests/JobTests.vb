@@ -48,15 +48,10 @@ Public Class JobTests
         Dim ds As TORTERIODataSource = Nothing
         Dim info = Sample.DesktopInfo(ds)
         Dim dest = Sample.TempPath()
-        Dim output = New StringWriter
-        Dim stdout = Console.Out
-        Console.SetOut(output)
-        Try
+        Using answer = New DialogAnswer("OK")
             Call New Export360(Path.Combine(Sample.Folder, "keine_Vorlage"), dest, info).ExportDoku(ds)
-        Finally
-            Console.SetOut(stdout)
-        End Try
-        Assert.Contains("Es wurde keine Vorlage für die 360° Dokumentation gefunden!", output.ToString)
+            Assert.Equal({"360° Dokumentation..."}, answer.Titles)
+        End Using
         Assert.False(Directory.Exists(dest))
     End Sub
 

@@ -118,8 +118,11 @@ Public Class RuleTests
         Dim lookup = Function() Base.GetRkvIdByPoint(info, outside, Nothing, True, True, True, True)
         Assert.Equal(("", CType(Nothing, Integer?)), Base.GetRkvIdByPoint(info, outside))
         Assert.Equal((R1, CType(2, Integer?)), Base.GetRkvIdByPoint(info, New TORTERIOPoint(1, 1), Nothing, True, True, True, True))
-        CType(doc.GraphObjects("R2"), ISHGBase).Selected = True ' the host's dialog answers yes
-        Assert.Equal((R2, CType(2, Integer?)), lookup())
+        CType(doc.GraphObjects("R2"), ISHGBase).Selected = True
+        Using answer = New DialogAnswer("Yes")
+            Assert.Equal((R2, CType(2, Integer?)), lookup())
+            Assert.Equal({"selektierter Raum ..."}, answer.Titles)
+        End Using
         CType(doc.GraphObjects("R2"), ISHGBase).Selected = False
         Assert.Equal(("G61", CType(61, Integer?)), lookup())
         doc.RemoveGraphObject("G61")
