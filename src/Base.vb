@@ -449,7 +449,8 @@ Public Class Base
             ' then 62, then 88. Because GetRoomsFromCurrentPlan keeps the first area for each
             ' RKVID, this order decides which duplicate survives.
             retValue = (From baseRoom As TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGBase In TORTERIO.XMLStructure.XMLDocument.XMLDoc.CurrentXMLDoc.GraphDoc.GraphObjects
-                        Where baseRoom.GewerkID = 61 OrElse baseRoom.GewerkID = 62 OrElse baseRoom.GewerkID = 88
+                        Where TypeOf baseRoom Is TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGPolyLine AndAlso
+                              (baseRoom.GewerkID = 61 OrElse baseRoom.GewerkID = 62 OrElse baseRoom.GewerkID = 88)
                         Select New TORTERIO.BLL.Baudoku.Room(CType(baseRoom, TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGPolyLine))).ToList
         Else
             Dim geschossList = TORTERIO.BLL.FMWebPlan.GetAreas(dokuInfo.DS, dokuInfo.ProjectID, 61, Nothing)
@@ -501,7 +502,7 @@ Public Class Base
 
     ''' <summary>
     ''' The room height falls back to 3.0 when no "RAUMHOEHE" or "raumhoehe" value is set or the
-    ''' value is blank.
+    ''' value is blank or does not parse.
     ''' </summary>
     Public Shared Function GetRaumHoeheFromElement(ByVal base As TORTERIO.BLL.Baudoku.Room) As Double
         Dim retValue As Double = 3.0
@@ -525,9 +526,10 @@ Public Class Base
         End If
 
         If Not String.IsNullOrWhiteSpace(strValue) Then
-            ' A failed TryParse sets the result to 0, so a height that cannot be parsed gives 0,
-            ' not 3.0. Parsing uses the current culture's decimal separator.
-            Double.TryParse(strValue, retValue)
+            ' A height that cannot be parsed keeps 3.0. Parsing uses the current culture's decimal
+            ' separator.
+            Dim parsedValue As Double
+            If Double.TryParse(strValue, parsedValue) Then retValue = parsedValue
         End If
 
         Return retValue

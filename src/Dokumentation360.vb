@@ -680,8 +680,8 @@ Public Class Dokumentation360
 								hotSpot.Scale = -1
 							Else
 								' Each symbol thumbnail is saved once as name.png in planImgsDest;
-								' doxSymboles lists the ones written so GetSymbolData can map
-								' them.
+								' doxSymboles lists the ones in planImgsDest, written now or by an
+								' earlier export, so GetSymbolData can map them.
 								If Not doxSymboles.Contains(A360Image) Then
 									Dim pi As Markup.Core.PaletteItem = Markup.Core.Markup.Instance.Paletts.GetPaletItemBySymbolName(A360Image)
 									If Not pi Is Nothing AndAlso Not pi.Thumbnail Is Nothing Then
@@ -689,8 +689,8 @@ Public Class Dokumentation360
 
 										If Not File.Exists(dest) Then
 											pi.Thumbnail.Save(dest)
-											doxSymboles.Add(A360Image)
 										End If
+										doxSymboles.Add(A360Image)
 									End If
 								End If
 							End If

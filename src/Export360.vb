@@ -154,6 +154,7 @@ Public Class Export360
                         ' Example: ID 42 and "plan.pdf" give "doc/42_plan.pdf". With several
                         ' documents, the element keeps the URL of the last one.
                         Dim renameOutput = IO.Path.Combine(IO.Path.GetDirectoryName(outputPath), docId.ToString & "_" & IO.Path.GetFileName(outputPath))
+                        If File.Exists(renameOutput) Then File.Delete(renameOutput)
                         File.Move(outputPath, renameOutput)
                         doxItem.URL = "doc/" & IO.Path.GetFileName(renameOutput)
                         processedJumpPoints.Add(CInt(docId), doxItem.URL)
@@ -300,6 +301,7 @@ Public Class Export360
                   Dim outputPath = DocumentHelper.TempDownloadDocument(CInt(docId), ds, False, docFolder, True, False)
                   If File.Exists(outputPath) Then
                     Dim renameOutput = IO.Path.Combine(IO.Path.GetDirectoryName(outputPath), docId.ToString & "_" & IO.Path.GetFileName(outputPath))
+                    If File.Exists(renameOutput) Then File.Delete(renameOutput)
                     File.Move(outputPath, renameOutput)
                     doxItem.URL = "doc/" & IO.Path.GetFileName(renameOutput)
                     processedJumpPoints.Add(CInt(docId), doxItem.URL)
@@ -1397,13 +1399,14 @@ Public Class Export360
                   Try
                     ' The resizer is not awaited and writes the thumbnail into dest plus
                     ' "_mobile". It is looked up two folders above dest.
-                    Dim p As New System.Diagnostics.Process()
-                    p.StartInfo.Arguments = "-src """ & webFile & """ -dst """ & webThumbNailPath & """"
-                    p.StartInfo.FileName = System.IO.Path.Combine(dest, "..\..\", "ImageResizer.exe")
-                    p.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
-                    p.StartInfo.CreateNoWindow = True
-                    p.StartInfo.UseShellExecute = False
-                    p.Start()
+                    Using p As New System.Diagnostics.Process()
+                      p.StartInfo.Arguments = "-src """ & webFile & """ -dst """ & webThumbNailPath & """"
+                      p.StartInfo.FileName = System.IO.Path.Combine(dest, "..\..\", "ImageResizer.exe")
+                      p.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
+                      p.StartInfo.CreateNoWindow = True
+                      p.StartInfo.UseShellExecute = False
+                      p.Start()
+                    End Using
 
                   Catch ex As Exception
                     'Fehler kann ignoriert werden, das Thumbnail ist optional

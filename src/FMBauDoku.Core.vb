@@ -212,9 +212,8 @@ Public Class Web
             For Each dr As DataRow In resultMangel.Rows
                 mangelIds.Add(dr("MANGEL_UID").ToString)
             Next
-            ' The extra defect is added to the id set even when the permission check above did not
-            ' return it.
-            If additionalMangelUID <> Guid.Empty Then
+            ' The extra defect is added to the id set only when the permission check above returned it.
+            If additionalMangelUID <> Guid.Empty AndAlso resultMangel.Rows.Cast(Of DataRow).Any(Function(dr) additionalMangelUID.Equals(dr("MANGEL_UID"))) Then
                 mangelIds.Add(additionalMangelUID.ToString)
             End If
             Dim richtigeDokumentation = SelectMaengelPos(ds, mangelIds)

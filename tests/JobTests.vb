@@ -41,6 +41,10 @@ Public Class JobTests
                        Dokumentation360.FileMaengelAdditionalInfo(dest), Dokumentation360.FileDoku360Info(dest)}
             Assert.True(File.Exists(f), f)
         Next
+        ' Exporting again into the same folder, where the document and the symbol image already stand.
+        File.Delete(Dokumentation360.FileSymbol_Data(dest))
+        Sample.Export(dest:=dest)
+        Assert.Equal("{""SYM_FEUERLOESCHER"" : ""SYM_FEUERLOESCHER.png""}", File.ReadAllText(Dokumentation360.FileSymbol_Data(dest)))
     End Sub
 
     <Fact>
@@ -75,8 +79,8 @@ Public Class JobTests
         Dim ds As TORTERIODataSource = Nothing
         Sample.WebInfo(ds)
         Dim user = TORTERIO.PlugInLib.PlugInManager.Instance.SecurityProvider
-        Dim result = Web.Get360DokuMaengelPositionOnline(ds, user, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing,
-                                                         viewInfo:=File.ReadAllText(Path.Combine(Sample.Folder, "viewInfo.json")))
+        Dim view = File.ReadAllText(Path.Combine(Sample.Folder, "viewInfo.json"))
+        Dim result = Web.Get360DokuMaengelPositionOnline(ds, user, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, viewInfo:=view)
         Dim photoPos = result.Positions("b0000000-0000-4000-8000-000000000002")
         Assert.Equal(FMBauDoku.MangelPosRefType.FT360, photoPos.RefType)
         Dim planPos = result.Positions("b0000000-0000-4000-8000-000000000001")
@@ -90,6 +94,14 @@ Public Class JobTests
         Dim stranger = New Secure.Interface.SecurityProviderBase
         stranger.CurrentUser.ID = 99
         Assert.Empty(Web.Get360DokuMaengelPositionOnline(ds, stranger, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing).Positions)
+        ' An extra defect passes the filters, not the permission check.
+        Dim closed = Web.Get360DokuMaengelPositionOnline(ds, user, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, viewInfo:=view,
+                                                         additionalMangelUID:=New Guid("a0000000-0000-4000-8000-000000000005"))
+        Assert.True(closed.Positions.ContainsKey("b0000000-0000-4000-8000-000000000005"))
+        ds.Data.Tables("Maengel").Rows.Cast(Of DataRow).Single(Function(r) r("MANGEL_UID").ToString.EndsWith("3"))("PROJECT_ID") = 2
+        result = Web.Get360DokuMaengelPositionOnline(ds, user, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, viewInfo:=view,
+                                                     additionalMangelUID:=New Guid("a0000000-0000-4000-8000-000000000003"))
+        Assert.False(result.Positions.ContainsKey("b0000000-0000-4000-8000-000000000003"))
     End Sub
 
     <Fact>
@@ -173,6 +185,8 @@ Public Class JobTests
         Dim icon = New TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGScriptIcon("DOX_GENERIC") With {
             .Key = "E9", .InsertPoint = New TORTERIO.TORTERIOGeometrics.TORTERIOPoint(20, 8)}
         doc.GraphObjects.Add(icon, "E9")
+        ' A label of kind 61 is no floor area.
+        doc.GraphObjects.Add(New TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGGroupInstance With {.Key = "L1", .GewerkID = 61}, "L1")
         Dim rooms = Base.GetRoomsFromCurrentPlan(info)
         Dim placeholder = rooms("000000-000-000-000-000")
         Assert.Equal({(19.0, 7.0), (21.0, 7.0), (21.0, 9.0), (19.0, 9.0)}, placeholder.Points.Select(Function(p) (p.X, p.Y)))

@@ -34,13 +34,13 @@ Friend Module Sample
         Return Example.Program.OpenWeb(Folder, ds)
     End Function
 
-    ''' <summary>Runs the example's export on the sample; returns the destination.</summary>
-    Public Function Export(Optional configure As Action(Of Doku360Info) = Nothing) As String
+    ''' <summary>Runs the example's export on the sample into dest (a new folder by default); returns dest.</summary>
+    Public Function Export(Optional configure As Action(Of Doku360Info) = Nothing, Optional dest As String = Nothing) As String
         Dim ds As TORTERIODataSource = Nothing
         Dim info = DesktopInfo(ds)
         Dokumentation360.GetDokuCams(info)
         configure?.Invoke(info)
-        Dim dest = TempPath()
+        dest = If(dest, TempPath())
         Call New Export360(Template, dest, info).ExportDoku(ds)
         Return dest
     End Function
