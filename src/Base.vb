@@ -7,8 +7,6 @@ Imports TORTERIO.ExifLib
 Public Class Base
     Inherits TORTERIO.BLL.Baudoku.Base
 
-#Region "section"
-
     ''' <summary>
     ''' This returns dokuInfo.Rooms itself, not a copy, so the placeholder room and the other areas
     ''' added here also end up in dokuInfo.Rooms. If Rooms is Nothing, the null-conditional checks
@@ -66,19 +64,19 @@ Public Class Base
                 ' The query is deferred. Count below and the For Each each run it again, so the
                 ' room lookup for every element happens twice. Only elements whose id resolves to
                 ' the placeholder are kept.
-                Dim sbListDoxWithoutRoom = From basePoint In baseList
-                                           Select basePoint,
-                                                  raumid = ZuRaumIdFromElement(dokuInfo, basePoint, useGeschossPoly:=False)
-                                           Where raumid = "000000-000-000-000-000"
+                Dim elementsWithoutRoom = From basePoint In baseList
+                                          Select basePoint,
+                                                 raumid = ZuRaumIdFromElement(dokuInfo, basePoint, useGeschossPoly:=False)
+                                          Where raumid = "000000-000-000-000-000"
             ' When there are no roomless elements, nothing is removed or drawn and Nothing is
             ' returned. An earlier FakeRoom object then stays in the document.
-            If sbListDoxWithoutRoom?.Count > 0 Then
+            If elementsWithoutRoom?.Count > 0 Then
                 Dim pointArr As New List(Of TORTERIO.TORTERIOGeometrics.TORTERIOPoint)
                 Dim left As Double = Double.MaxValue
                 Dim bottom As Double = Double.MaxValue
                 Dim right As Double = Double.MinValue
                 Dim top As Double = Double.MinValue
-                For Each element In sbListDoxWithoutRoom
+                For Each element In elementsWithoutRoom
                     If element IsNot Nothing AndAlso
                            element.basePoint Is Nothing = False Then
                         If element.basePoint.Position.X < left Then
@@ -716,8 +714,6 @@ Public Class Base
                         Try
                             IO.File.Delete(tImage.FotoPath)
                         Catch ex As Exception
-                            Dim tmp = ex
-                            tmp = tmp
                         End Try
                     End If
                 End If
@@ -731,7 +727,5 @@ Public Class Base
         Return retValue
     End Function
 
-
-#End Region
 
 End Class
