@@ -68,7 +68,7 @@ Public Class Export360
       Dim mangelPosJson = New JsonMaengelPosition()
 
       ' Kopiere die aktuellen Planpunkte und Mangelpositionen
-      Dim viewInfoFile As String = Path.Combine(planFolder, "viewInfo.json")
+      Dim viewInfoFile As String = Path.Combine(planFolder, Dokumentation360.FileNameViewInfoJson)
 
       ' If plan data for this block exists on the web share, its viewInfo.json replaces the
       ' default view info. Otherwise the default is written.
@@ -95,7 +95,7 @@ Public Class Export360
       ' Keeps only cameras with GewerkID 1001 and a 360 camera block name, limited to
       ' DokuInfo.Cams when that list is set. The sort puts StartCam first, ignoring case, and
       ' keeps the others in order because OrderBy is stable. cams(0) becomes the start scene.
-      Dim cams = Base.GetAllPlan360Cams(DokuInfo).Where(Function(basePanoPoint As Cam360) (basePanoPoint.GewerkID = 1001 And TORTERIO.BLL.Baudoku.Base.Check360KameraBlockName(basePanoPoint.BlockName)) And (DokuInfo.Cams Is Nothing OrElse DokuInfo.Cams.Contains(basePanoPoint.RKVID))).Select(Function(basePanoPoint) basePanoPoint).OrderBy(Function(basePanoPoint) If(DokuInfo.StartCam IsNot Nothing AndAlso basePanoPoint.RKVID.ToLower = DokuInfo.StartCam.ToLower, 0, 1)).ToList
+      Dim cams = Base.GetAllPlan360Cams(DokuInfo).Where(Function(basePanoPoint As Cam360) (basePanoPoint.GewerkID = 1001 And TORTERIO.BLL.Baudoku.Base.Check360KameraBlockName(basePanoPoint.BlockName)) And (DokuInfo.Cams Is Nothing OrElse DokuInfo.Cams.Contains(basePanoPoint.RKVID))).OrderBy(Function(basePanoPoint) If(DokuInfo.StartCam IsNot Nothing AndAlso basePanoPoint.RKVID.ToLower = DokuInfo.StartCam.ToLower, 0, 1)).ToList
 
       'OfflinePlanData Start
       Dim offlinePlanData As New StringBuilder(Dokumentation360.GetOfflinePlanDataStart())
@@ -128,7 +128,7 @@ Public Class Export360
           Dim roomId = Base.ZuRaumIdFromElement(DokuInfo, cam, False, False, False)
           Dim titleText = Dokumentation360.GetTitleFrom360Kamera(DokuInfo.Rooms, roomId)
           ' Photos arrive newest first, so index 0 is each camera's newest photo.
-          Dim fotos As List(Of System.Tuple(Of DateTime, BauFoto360)) = CopyPannellumImage(DokuInfo, ds, cam, IO.Path.Combine(Destination, "package.nw", "images"), DokuInfo.ExportFotoStart, DokuInfo.ExportFotoEnd)
+          Dim fotos As List(Of System.Tuple(Of DateTime, BauFoto360)) = CopyPannellumImage(DokuInfo, ds, cam, IO.Path.Combine(Destination, Dokumentation360.FolderNameMain, Dokumentation360.FolderName360Images), DokuInfo.ExportFotoStart, DokuInfo.ExportFotoEnd)
           Dim hotSpots As New List(Of HotSpot)
 
           Dim doxElements = GetPannellumDoxElements(ds, cam, cams, DokuInfo, False)
@@ -141,7 +141,7 @@ Public Class Export360
           If doxElements?.Count > 0 Then
             For Each doxItem In doxElements
               If doxItem?.doxElement IsNot Nothing Then
-                Dim dtDoc = FMDocuments.SelectDocuments(ds, DocumentHelper.DocumentKeyType.Dox_HID, doxItem.doxElement.HID.ToString, "360°-Dokumentation")
+                Dim dtDoc = FMDocuments.SelectDocuments(ds, DocumentHelper.DocumentKeyType.Dox_HID, doxItem.doxElement.HID.ToString, Dokumentation360.DocExportSchlagwort)
                 If dtDoc?.Rows.Count > 0 Then
                   For Each row As DataRow In dtDoc.Rows
                     Dim docId = row("ID")
@@ -180,7 +180,7 @@ Public Class Export360
             If dest360ImagePath <> String.Empty Then
               ' Path relative to the images folder with forward slashes. Example:
               ' "<dest>\package.nw\images\42_a.jpg" becomes "/42_a.jpg".
-              dest360ImagePath = dest360ImagePath.Replace(IO.Path.Combine(Destination, "package.nw", "images"), "").Replace("\", "/")
+              dest360ImagePath = dest360ImagePath.Replace(IO.Path.Combine(Destination, Dokumentation360.FolderNameMain, Dokumentation360.FolderName360Images), "").Replace("\", "/")
 
               Dokumentation360.AddFotoTo360FotoJs(foto360JsonData, fotoId, dest360ImagePath)
               Dokumentation360.AddSceneStartToScenesJs(ds, scenesJsonData, cam, i, fotos.Count, fotos(i).Item1, titleText, fotoId, xmlDoc, foto)
@@ -291,7 +291,7 @@ Public Class Export360
       If mangelDoxHotspots?.Count > 0 Then
         For Each doxItem In mangelDoxHotspots
           If doxItem?.doxElement IsNot Nothing Then
-            Dim dtDoc = FMDocuments.SelectDocuments(ds, DocumentHelper.DocumentKeyType.Dox_HID, doxItem.doxElement.HID.ToString, "360°-Dokumentation")
+            Dim dtDoc = FMDocuments.SelectDocuments(ds, DocumentHelper.DocumentKeyType.Dox_HID, doxItem.doxElement.HID.ToString, Dokumentation360.DocExportSchlagwort)
             If dtDoc?.Rows.Count > 0 Then
               For Each row As DataRow In dtDoc.Rows
                 Dim docId = row("ID")
@@ -409,7 +409,7 @@ Public Class Export360
           ' and camera at Z 0, distance 3 give atan2(-1.5, 3) = -26.6°. The yaw 90 - angle turns
           ' an angle from the x-axis into one from the y-axis running the other way: 0° becomes
           ' 90°, and 90° becomes 0°.
-          Dim tuplePitch = Math.Atan2(tuple.Z - 1.5 - baseCam.Z, tuple.distance) / Math.PI * 180
+          Dim tuplePitch = Math.Atan2(tuple.Z - Dokumentation360.DoxHeight - baseCam.Z, tuple.distance) / Math.PI * 180
           'Sprungpunkte werden als Kamera übergeben
           Dim doxHotspot As HotSpot = Nothing
           If hashPoints.ContainsKey(tuple.baseDoxPoint.HID) Then
@@ -469,8 +469,8 @@ Public Class Export360
             Else
               scale = objDy
             End If
-            If scale > 2 Then scale = 2
-            If scale < 0.25 Then scale = 0.25
+            If scale > Dokumentation360.MaxImagScale Then scale = Dokumentation360.MaxImagScale
+            If scale < Dokumentation360.MinImagScale Then scale = Dokumentation360.MinImagScale
           End If
         End If
       End If
@@ -514,9 +514,9 @@ Public Class Export360
         'Wenn Mängelpunkte vorhanden sind, so werden diese hier berücksichtigt.
         If pointMangel?.Count > 0 Then
           For Each tuple In pointMangel
-            Dim tuplePitch = Math.Atan2(tuple.Z - 1.5 - baseCam.Z, tuple.distance) / Math.PI * 180
+            Dim tuplePitch = Math.Atan2(tuple.Z - Dokumentation360.MangelHeight - baseCam.Z, tuple.distance) / Math.PI * 180
             Dim mangelRow As DataRow = Nothing
-            If tuple.mangelTagData IsNot Nothing AndAlso TypeOf tuple.mangelTagData Is TagDataMangelScriptBase Then
+            If tuple.mangelTagData IsNot Nothing Then
               mangelRow = tuple.mangelTagData.Row
             End If
             'Ausnahme: Ein Mangel, der als 360-Mangel am Foto ausgegeben wird, wird hier übersprungen.
@@ -598,7 +598,7 @@ Public Class Export360
             ' the wall hit.
             If radPhi < 0 AndAlso phi <> 0 Then
               'Blick nach unten: Schnittpunkt mit dem Boden ermitteln
-              Dim dist3 = 1.5 / phi
+              Dim dist3 = Dokumentation360.CamHeight / phi
               If dist3 < dist2 Then
                 intersect = TORTERIO.TORTERIO2DEngine.Math.Math.PointNormalDist(startPoint, radAngle, dist3)
               End If
@@ -610,7 +610,7 @@ Public Class Export360
               ' Without a room height above zero the wall hit stays. Example: height 3 at pitch
               ' 45° gives (3 - 1.5) / 1 = 1.5.
               If rHeight > 0 Then
-                Dim dist3 = (rHeight - 1.5) / phi
+                Dim dist3 = (rHeight - Dokumentation360.CamHeight) / phi
                 If dist3 < dist2 Then
                   intersect = TORTERIO.TORTERIO2DEngine.Math.Math.PointNormalDist(startPoint, radAngle, dist3)
                 End If
@@ -1247,7 +1247,7 @@ Public Class Export360
       docId = dt.Rows(0).Item("ID")
       For Each row In dt.Rows
         Try
-          If row.Item("Schlagwoerter").ToString.Contains("360°-Dokumentation") Then
+          If row.Item("Schlagwoerter").ToString.Contains(Dokumentation360.DocExportSchlagwort) Then
             docId = row.Item("ID")
             Exit For
           End If
