@@ -385,10 +385,10 @@ Public Class Export360
     End If
 
     If baseCam IsNot Nothing Then
-      Dim basePoint As String = Base.GetRoomRkvIdByPoint(dokuInfo, baseCam.Position, Nothing, False, False, False, False)
+      Dim baseRaumId As String = Base.GetRoomRkvIdByPoint(dokuInfo, baseCam.Position, Nothing, False, False, False, False)
       'alle für Punktnavigation gedachten Dox-Elemente
       Dim pointDist = Base.GetAllPlanDoxElements(dokuInfo).
-                 Where(Function(baseDoxPoint As Cam360) Not dokuInfo.ElementsFromSameRoom OrElse (dokuInfo.ElementsFromSameRoom AndAlso basePoint = Base.GetRoomRkvIdByPoint(dokuInfo, baseDoxPoint.Position, Nothing, False, False, False, False))).
+                 Where(Function(baseDoxPoint As Cam360) Not dokuInfo.ElementsFromSameRoom OrElse (dokuInfo.ElementsFromSameRoom AndAlso baseRaumId = Base.GetRoomRkvIdByPoint(dokuInfo, baseDoxPoint.Position, Nothing, False, False, False, False))).
                  Select(Function(baseDoxPoint As Cam360) New With {baseDoxPoint,
                                                                    .angle = TORTERIO.TORTERIO2DEngine.Math.Math.AngleFromXAxis(baseCam.Position, baseDoxPoint.Position) / Math.PI * 180,
                                                                    .distance = TORTERIO.TORTERIO2DEngine.Math.Math.GetDist2d(baseCam.Position, baseDoxPoint.Position),
@@ -492,7 +492,7 @@ Public Class Export360
     End If
 
     If baseCam IsNot Nothing Then
-      Dim basePoint As String = Base.GetRoomRkvIdByPoint(dokuInfo, baseCam.Position, Nothing, False, False, False, False)
+      Dim baseRaumId As String = Base.GetRoomRkvIdByPoint(dokuInfo, baseCam.Position, Nothing, False, False, False, False)
       If load360Mangel Then
         Dim fotoMangel = Get360MangelHotSpots(baseCam, foto, dokuInfo)
         If fotoMangel?.Count > 0 Then
@@ -502,7 +502,7 @@ Public Class Export360
       If loadPlanMangel Then
         'Liste aller für Punktnavigation gedachten Mängelelemente
         Dim pointDist = Base.GetAllPlanMaengel(dokuInfo).
-                          Where(Function(basePanoPoint As Cam360) Not dokuInfo.ElementsFromSameRoom OrElse (dokuInfo.ElementsFromSameRoom AndAlso basePoint = Base.GetRoomRkvIdByPoint(dokuInfo, basePanoPoint.Position, Nothing, False, False, False, False))).
+                          Where(Function(basePanoPoint As Cam360) Not dokuInfo.ElementsFromSameRoom OrElse (dokuInfo.ElementsFromSameRoom AndAlso baseRaumId = Base.GetRoomRkvIdByPoint(dokuInfo, basePanoPoint.Position, Nothing, False, False, False, False))).
                           Select(Function(basePanoPoint As Cam360) New With {basePanoPoint,
                                                                              .angle = TORTERIO.TORTERIO2DEngine.Math.Math.AngleFromXAxis(baseCam.Position, basePanoPoint.Position) / Math.PI * 180,
                                                                              .distance = TORTERIO.TORTERIO2DEngine.Math.Math.GetDist2d(baseCam.Position, basePanoPoint.Position),
@@ -560,12 +560,12 @@ Public Class Export360
       Next
 
       For Each pRow As DataRow In fotoPos.Rows
-        Dim zuRaumID As String = pRow("ZU_RKV_ID").ToString
-        Dim kopiere360 As Boolean = True
+        Dim camRkvId As String = pRow("ZU_RKV_ID").ToString
+        Dim deleteRow As Boolean = True
 
         'Hier die Kamera suchen
-        If camDict.ContainsKey(zuRaumID) Then
-          Dim cam As Cam360 = camDict(zuRaumID)
+        If camDict.ContainsKey(camRkvId) Then
+          Dim cam As Cam360 = camDict(camRkvId)
           Dim camRaumID = Base.ZuRaumIdFromElement(dokuInfo, cam, False, False, False)
           ' The placeholder ID marks a camera that lies in no room.
           If camRaumID <> "000000-000-000-000-000" AndAlso planRooms.ContainsKey(camRaumID) Then
@@ -590,27 +590,27 @@ Public Class Export360
             'Die minimale Entfernung zwischen Schnittpunkt und Blickrichtung (Kamerahöhe 1,5 Meter) ermitteln
             Dim dist2 As Double = TORTERIO.TORTERIO2DEngine.Math.Math.GetDist2d(startPoint, intersect)
             ' The tangent of the pitch turns a height difference into a horizontal distance.
-            ' Pitch zero gives phi 0 and is skipped to avoid dividing by zero, so the wall hit
+            ' Pitch zero gives tanPhi 0 and is skipped to avoid dividing by zero, so the wall hit
             ' stays.
-            Dim phi = Math.Abs(Math.Tan(radPhi))
+            Dim tanPhi = Math.Abs(Math.Tan(radPhi))
             ' The camera is taken to stand 1.5 above the floor. Example: pitch -30° gives tan
             ' 0.577 and a floor hit 2.6 away. The floor hit is used only when it is nearer than
             ' the wall hit.
-            If radPhi < 0 AndAlso phi <> 0 Then
+            If radPhi < 0 AndAlso tanPhi <> 0 Then
               'Blick nach unten: Schnittpunkt mit dem Boden ermitteln
-              Dim dist3 = Dokumentation360.CamHeight / phi
+              Dim dist3 = Dokumentation360.CamHeight / tanPhi
               If dist3 < dist2 Then
                 intersect = TORTERIO.TORTERIO2DEngine.Math.Math.PointNormalDist(startPoint, radAngle, dist3)
               End If
             End If
 
-            If radPhi > 0 AndAlso phi <> 0 Then
+            If radPhi > 0 AndAlso tanPhi <> 0 Then
               'Blick nach oben: Schnittpunkt mit der Decke ermitteln
               Dim rHeight = Base.GetRaumHoeheFromElement(camRaum)
               ' Without a room height above zero the wall hit stays. Example: height 3 at pitch
               ' 45° gives (3 - 1.5) / 1 = 1.5.
               If rHeight > 0 Then
-                Dim dist3 = (rHeight - Dokumentation360.CamHeight) / phi
+                Dim dist3 = (rHeight - Dokumentation360.CamHeight) / tanPhi
                 If dist3 < dist2 Then
                   intersect = TORTERIO.TORTERIO2DEngine.Math.Math.PointNormalDist(startPoint, radAngle, dist3)
                 End If
@@ -619,11 +619,11 @@ Public Class Export360
             pRow("X") = intersect.X
             pRow("Y") = intersect.Y
 
-            kopiere360 = False
+            deleteRow = False
           End If
         End If
 
-        If kopiere360 Then
+        If deleteRow Then
           pRow.Delete()
         End If
       Next
@@ -721,7 +721,7 @@ Public Class Export360
     If baseCam IsNot Nothing Then
       Dim baseRkvId As String = baseCam.RKVID
       Dim raumId As String = Base.ZuRaumIdFromElement(dokuInfo, baseCam, False, False, False)
-      Dim doorSpwns As Dictionary(Of String, DoorNavElement)
+      Dim doorNavElements As Dictionary(Of String, DoorNavElement)
       Dim allowedCams As List(Of String) = Nothing
       Dim combinedRooms As New List(Of String)
       If dokuInfo.CombinedRooms.ContainsKey(raumId) Then
@@ -746,14 +746,14 @@ Public Class Export360
 
       Dim pointDist = (From o In allPoints Order By o.distance Descending).ToList
 
-      doorSpwns = Nothing
+      doorNavElements = Nothing
       If dokuInfo.IsDoorNav Then
         'Weitere Punkte sind Türen, wenn welche verfügbar sind.
         Dim doorDict As New Dictionary(Of String, Room)
-        doorSpwns = GetDoorNavPoint(baseCam, doorDict, dokuInfo, allowedCams, dokuInfo.ShowCamDescription)
+        doorNavElements = GetDoorNavPoint(baseCam, doorDict, dokuInfo, allowedCams, dokuInfo.ShowCamDescription)
         'Hier Dictionary mit allen Türen füllen
-        If doorSpwns?.Count > 0 Then
-          For Each dict In doorSpwns
+        If doorNavElements?.Count > 0 Then
+          For Each dict In doorNavElements
             dict.Value.HotSpot.key = dict.Key
             values.Add(dict.Key, dict.Value.HotSpot)
           Next
@@ -765,7 +765,7 @@ Public Class Export360
         If Not values.ContainsKey(tuple.basePanoPoint.RKVID) Then
           ' This skips every camera listed behind any door, not only the nearest target of each
           ' door.
-          If Not dokuInfo.IsDoorNav OrElse Not DoorNavElmentContainsCam(doorSpwns, tuple.basePanoPoint) Then
+          If Not dokuInfo.IsDoorNav OrElse Not DoorNavElmentContainsCam(doorNavElements, tuple.basePanoPoint) Then
             Dim tempHotSpot = Dokumentation360.GetHotSpotFrom360Kamera(baseCam, tuple.basePanoPoint, dokuInfo.Rooms, tuple.pointRaumId, raumId, tuple.angle, tuple.distance, dokuInfo.ShowCamDescription)
             tempHotSpot.key = tuple.basePanoPoint.RKVID
             values.Add(tempHotSpot.key, tempHotSpot)
@@ -833,7 +833,7 @@ Public Class Export360
               'Türen durchlaufen und zu jeder Tür den Raum auf der anderen Seite ermitteln
               Dim zuRaumID = Base.ZuRaumIdInnenFromElement(exportInfo, roomDoorKV.Value)
               Dim aussenRaumId = Base.ZuRaumIdAussenFromElement(exportInfo, roomDoorKV.Value)
-              Dim inDoorNavElement As String = String.Empty
+              Dim otherSideRaumId As String = String.Empty
               ' A door with the same room on both sides is logged, and Exit For ends the loop.
               ' The camera's remaining doors then get no hotspot.
               If zuRaumID.ToLower = aussenRaumId.ToLower Then
@@ -844,14 +844,14 @@ Public Class Export360
                 ' camera and the outer room is not the camera's own. Otherwise it is the inner
                 ' room when the outer one is reachable. With neither, the door is skipped.
                 If possibleRoomsForWayToCam.Contains(zuRaumID) AndAlso aussenRaumId <> raumId Then
-                  inDoorNavElement = aussenRaumId
+                  otherSideRaumId = aussenRaumId
                 Else
                   If possibleRoomsForWayToCam.Contains(aussenRaumId) Then
-                    inDoorNavElement = zuRaumID
+                    otherSideRaumId = zuRaumID
                   End If
                 End If
               End If
-              If inDoorNavElement <> String.Empty Then
+              If otherSideRaumId <> String.Empty Then
                 Dim targetRooms As New List(Of String)
                 Dim annPoint = roomDoorKV.Value.GetAnnPnt
                 If annPoint IsNot Nothing Then
@@ -878,8 +878,8 @@ Public Class Export360
                   End If
 
                   If wayToDoorPointFromCam Then
-                    If exportInfo.CombinedRooms?.ContainsKey(inDoorNavElement) Then
-                      targetRooms = exportInfo.CombinedRooms(inDoorNavElement)
+                    If exportInfo.CombinedRooms?.ContainsKey(otherSideRaumId) Then
+                      targetRooms = exportInfo.CombinedRooms(otherSideRaumId)
                     End If
 
                     'Alle Kameras im Raum hinter der Tür, sortiert nach Entfernung zur Tür
@@ -888,7 +888,7 @@ Public Class Export360
                                                                .angle = TORTERIO.TORTERIO2DEngine.Math.Math.AngleFromXAxis(annPoint, cam.Position) / Math.PI * 180,
                                                                .distance = TORTERIO.TORTERIO2DEngine.Math.Math.GetDist2d(annPoint, cam.Position),
                                                                .raumid = Base.ZuRaumIdFromElement(exportInfo, cam, False, False, False)}).
-                      Where(Function(o) (o.raumid = inDoorNavElement OrElse (targetRooms.Contains(o.raumid) AndAlso o.raumid <> raumId AndAlso Not combinedRooms.Contains(o.raumid))) AndAlso (RkvIdFilter Is Nothing OrElse RkvIdFilter.Contains(o.base.RKVID)))
+                      Where(Function(o) (o.raumid = otherSideRaumId OrElse (targetRooms.Contains(o.raumid) AndAlso o.raumid <> raumId AndAlso Not combinedRooms.Contains(o.raumid))) AndAlso (RkvIdFilter Is Nothing OrElse RkvIdFilter.Contains(o.base.RKVID)))
 
                     ' Target cameras lie in the room behind the door or in a room combined with
                     ' it. They are never in the camera's own room or its combined rooms, and
@@ -922,7 +922,7 @@ Public Class Export360
                         Dim doName As String = If(showCamDescription, Right(doorTargetRoomId, 3), String.Empty)
                         raumElementTitle = Dokumentation360.GetTitleFrom360Kamera(exportInfo.Rooms, doorTargetRoomId)
 
-                        If exportInfo?.Rooms?.ContainsKey(inDoorNavElement) AndAlso exportInfo.Rooms(inDoorNavElement).Attributes?.Count > 0 Then
+                        If exportInfo?.Rooms?.ContainsKey(otherSideRaumId) AndAlso exportInfo.Rooms(otherSideRaumId).Attributes?.Count > 0 Then
                           ' The setting lists fields separated by ";". Each is either
                           ' "Label=Attribute", written as "Label: value", or a bare attribute
                           ' name, written as its value. Each field gets one line, and trailing
@@ -932,7 +932,7 @@ Public Class Export360
                           ' when showCamDescription is False.
                           Dim userdFieldsSetting = TORTERIO.BLL.FMWebLayer.GetWebConfigProperty(exportInfo.DS, "Baudoku_TuerFahneFields", String.Empty)
                           If userdFieldsSetting <> String.Empty Then
-                            Dim door = exportInfo.Rooms(inDoorNavElement)
+                            Dim door = exportInfo.Rooms(otherSideRaumId)
                             Dim fields = userdFieldsSetting.Split(";")
                             doName = ""
                             For Each field In fields
@@ -998,9 +998,9 @@ Public Class Export360
     Dim doors As New Dictionary(Of String, Room)
     If room IsNot Nothing Then
       'Ermittle alle Tür-Elemente des Raums
-      Dim APList As IEnumerable(Of TORTERIO.BLL.Baudoku.Room) = Base.GetAllPlanDoors(dokuInfo).Where(Function(baseDoor As Room) Base.ZuRaumIdInnenFromElement(dokuInfo, baseDoor).ToLower = room.RKVID.ToLower OrElse Base.ZuRaumIdAussenFromElement(dokuInfo, baseDoor).ToLower = room.RKVID.ToLower)
-      If APList IsNot Nothing AndAlso APList.Count > 0 Then
-        For Each door In APList
+      Dim doorList As IEnumerable(Of TORTERIO.BLL.Baudoku.Room) = Base.GetAllPlanDoors(dokuInfo).Where(Function(baseDoor As Room) Base.ZuRaumIdInnenFromElement(dokuInfo, baseDoor).ToLower = room.RKVID.ToLower OrElse Base.ZuRaumIdAussenFromElement(dokuInfo, baseDoor).ToLower = room.RKVID.ToLower)
+      If doorList IsNot Nothing AndAlso doorList.Count > 0 Then
+        For Each door In doorList
           If Not doors.ContainsKey(door.RKVID) Then
             doors.Add(door.RKVID, door)
           End If
@@ -1233,15 +1233,15 @@ Public Class Export360
   ''' </summary>
   Private Function CopyLiegImage(ds As TORTERIO.XMLStructure.TORTERIODataSource, exportFolder As String, liegId As String) As String
     Dim origName As String = String.Empty
-    Dim liegidR8 As String = liegId 'Immer die ersten 6 Zeichen
+    Dim liegIdPrefix As String = liegId 'Immer die ersten 6 Zeichen
     ' Only the first six characters are used, e.g. "123456-001" becomes "123456".
-    If liegidR8.Length > 6 Then
-      liegidR8 = Mid(liegidR8, 1, 6)
+    If liegIdPrefix.Length > 6 Then
+      liegIdPrefix = Mid(liegIdPrefix, 1, 6)
     End If
     Dim docId As Integer = -1
 
     Dim imgFolder = Dokumentation360.FolderStartPage(exportFolder)
-    Dim dt = TORTERIO.BLL.FMDocuments.SelectDocuments(ds, TORTERIO.BLL.Documents.DocumentHelper.DocumentKeyType.LiegenschaftsId, liegid:=liegidR8, anlagepart:=10, schlagwoerter:=1755)
+    Dim dt = TORTERIO.BLL.FMDocuments.SelectDocuments(ds, TORTERIO.BLL.Documents.DocumentHelper.DocumentKeyType.LiegenschaftsId, liegid:=liegIdPrefix, anlagepart:=10, schlagwoerter:=1755)
     If dt IsNot Nothing AndAlso dt.Rows.Count > 0 Then
       ' Suche nach einem Dokument mit Schlagwortkennung 360°-Dokumentation
       docId = dt.Rows(0).Item("ID")
@@ -1269,7 +1269,7 @@ Public Class Export360
   ''' them newest first with their date. Photos outside the range are deleted.
   ''' </summary>
   Protected Function CopyPannellumImage(dokuInfo As Doku360Info, ds As TORTERIO.XMLStructure.TORTERIODataSource, baseCam As Cam360, dest As String, fotoVon As DateTime?, fotoBis As DateTime?) As List(Of Tuple(Of DateTime, BauFoto360))
-    Dim fotoDict As New List(Of Tuple(Of DateTime, BauFoto360))
+    Dim fotoList As New List(Of Tuple(Of DateTime, BauFoto360))
     Dim base360CamId As String = baseCam.RKVID
 
     If base360CamId <> String.Empty Then
@@ -1413,7 +1413,7 @@ Public Class Export360
                   End Try
 
                   item.Value.Dokumentation360FilePath = webFile
-                  fotoDict.Add(New Tuple(Of DateTime, BauFoto360)(item.Key, item.Value))
+                  fotoList.Add(New Tuple(Of DateTime, BauFoto360)(item.Key, item.Value))
                 End If
               End If
 
@@ -1429,7 +1429,7 @@ Public Class Export360
       End If
     End If
 
-    Return fotoDict
+    Return fotoList
   End Function
 
 End Class
