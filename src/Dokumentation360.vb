@@ -96,7 +96,7 @@ Public Class Dokumentation360
 		Return Path.Combine(exportPath, FolderNameMain, FileNameDoku360Info)
 	End Function
 
-#Region "Pannelum Json Texte"
+#Region "Pannellum Json Texte"
 
 	''' <summary>
 	''' Beginnt die Beschreibung der Szenen-Konfiguration mit der Startsezne.
@@ -172,7 +172,7 @@ Public Class Dokumentation360
 											  cam360 As Cam360, fotoIndex As Integer, fotoCount As Integer, fotoDate As Date, sceneTitle As String, fotoKey As String,
 											  xmlDoc As XMLDocument.XMLDoc, bauImg As BauFoto360)
 
-		Dim dxfPath = ""
+		Dim dwgPath = ""
 		Dim dwgFile = ""
 		Dim dwfPath = ""
 		Dim dwffile = ""
@@ -201,7 +201,7 @@ Public Class Dokumentation360
 
 		' DWG and DWF details are written as empty strings when the path is DBNull or empty.
 		If Not IsDBNull(xmlDoc.DWGPath) AndAlso xmlDoc.DWGPath <> String.Empty Then
-			dxfPath = Path.GetDirectoryName(xmlDoc.DWGPath)
+			dwgPath = Path.GetDirectoryName(xmlDoc.DWGPath)
 			dwgFile = FMBauDoku.MangelPosition.DwgFileNameFromPath(xmlDoc.DWGPath)
 		End If
 
@@ -221,7 +221,7 @@ Public Class Dokumentation360
 		scenesJS.Append(AddJsonValue("panorama", fotoKey, Nothing, "," & vbNewLine, True))
 
 		scenesJS.Append(AddJsonValue("displayDate", fotoDate.ToString("yyyy.MM.dd HH:mm:ss")))
-		scenesJS.Append(AddJsonValue("dwgPath", dxfPath))
+		scenesJS.Append(AddJsonValue("dwgPath", dwgPath))
 		scenesJS.Append(AddJsonValue("dwgName", dwgFile))
 		scenesJS.Append(AddJsonValue("dwfPath", dwfPath))
 		scenesJS.Append(AddJsonValue("dwfName", dwffile))
@@ -659,9 +659,9 @@ Public Class Dokumentation360
 						If Not hotSpot.doxElement Is Nothing Then
 
 							Dim objektTypeName As String = ""
-							Dim objektman As String = ""
-							Dim az As String = ""
-							Dim inbetriebnahme As String = ""
+							Dim naechstePruefung As String = ""
+							Dim letztePruefung As String = ""
+							Dim anschaffungsdatum As String = ""
 
 							Dim ot As DOX.Framework.Core.ObjectType = DOX.Framework.Core.DataTypes.SelectObjectType(ds, DOX.Framework.Core.Infrastructure.InfrastructureContainer, hotSpot.doxElement.TypeId)
 
@@ -699,10 +699,10 @@ Public Class Dokumentation360
 							If Not dr Is Nothing AndAlso dr.Table.Columns.Contains("Anschaffungsdatum") Then
 								Try
 									If Not IsDBNull(dr("Anschaffungsdatum")) AndAlso Not dr("Anschaffungsdatum").ToString = String.Empty Then
-										inbetriebnahme = dr("Anschaffungsdatum").ToString
+										anschaffungsdatum = dr("Anschaffungsdatum").ToString
 										' Only the first 10 characters are kept, dropping a time
 										' part that follows a 10-character date.
-										If inbetriebnahme.Length > 10 Then inbetriebnahme = inbetriebnahme.Substring(0, 10)
+										If anschaffungsdatum.Length > 10 Then anschaffungsdatum = anschaffungsdatum.Substring(0, 10)
 									End If
 								Catch ex As Exception
 									LogHandler.LogError(GetType(Dokumentation360), "Fehler beim Erstellen der Offline-Dokumentation.", ex)
@@ -717,9 +717,9 @@ Public Class Dokumentation360
 									' row.
 									For Each drWi In dt.Rows
 										If Not IsDBNull(drWi("INS_DATELAST")) AndAlso drWi("INS_DATELAST").ToString <> String.Empty Then
-											az = FMCommon.FromX14Date(drWi("INS_DATELAST").ToString).ToString("dd.MM.yyyy")
+											letztePruefung = FMCommon.FromX14Date(drWi("INS_DATELAST").ToString).ToString("dd.MM.yyyy")
 											If Not IsDBNull(drWi("INS_DATEMT")) AndAlso drWi("INS_DATEMT").ToString <> String.Empty Then
-												objektman = FMCommon.FromX14Date(drWi("INS_DATEMT").ToString).ToString("dd.MM.yyyy")
+												naechstePruefung = FMCommon.FromX14Date(drWi("INS_DATEMT").ToString).ToString("dd.MM.yyyy")
 											End If
 											Exit For
 										End If
@@ -740,15 +740,15 @@ Public Class Dokumentation360
 							If objektTypeName <> String.Empty Then
 								hotSpot.title &= "Typ: " & objektTypeName & vbNewLine
 							End If
-							If az <> String.Empty Then
-								hotSpot.title &= "Letzte Prüfung: " & az & vbNewLine
+							If letztePruefung <> String.Empty Then
+								hotSpot.title &= "Letzte Prüfung: " & letztePruefung & vbNewLine
 							End If
 
-							If objektman <> String.Empty Then
-								hotSpot.title &= "Nächste Prüfung: " & objektman & vbNewLine
+							If naechstePruefung <> String.Empty Then
+								hotSpot.title &= "Nächste Prüfung: " & naechstePruefung & vbNewLine
 							End If
-							If inbetriebnahme <> String.Empty Then
-								hotSpot.title &= "Kaufdatum: " & inbetriebnahme & vbNewLine
+							If anschaffungsdatum <> String.Empty Then
+								hotSpot.title &= "Kaufdatum: " & anschaffungsdatum & vbNewLine
 							End If
 
 							' planElements holds the HIDs and defect POS_UIDs already on the plan,

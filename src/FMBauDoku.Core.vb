@@ -203,7 +203,7 @@ Public Class Web
 
         Dim internalResult = New JsonMaengelPosition
         If resultMangel?.Rows.Count > 0 Then
-            Dim oderByDic As New Dictionary(Of Guid, DataRow)
+            Dim orderByDic As New Dictionary(Of Guid, DataRow)
             Dim viewObj As ViewInfo = Nothing
             If viewInfo IsNot Nothing Then
                 viewObj = JsonConvert.DeserializeObject(Of ViewInfo)(viewInfo)
@@ -252,7 +252,7 @@ Public Class Web
             For Each posDR As DataRow In resultMangel.Rows
                 ' MANGEL_UID must be unique in resultMangel, because Dictionary.Add throws on a
                 ' duplicate key.
-                oderByDic.Add(posDR("MANGEL_UID"), posDR)
+                orderByDic.Add(posDR("MANGEL_UID"), posDR)
             Next
 
             '14721 Farbe: Positionen mit Übereinstimmenden Position X und Y zusammenfassen
@@ -282,15 +282,15 @@ Public Class Web
 
                     ' Sort key is beginndatum and auftragsnummer joined as text, descending, so
                     ' the comparison is by string, not by date. Every grouped position's MangelUID
-                    ' must be a key in oderByDic or the lookup throws.
+                    ' must be a key in orderByDic or the lookup throws.
                     Dim orderedList = CurrentMangelPos.MangelPositionOnSamePlacement _
                                                       .OrderByDescending(
                                                           Function(key) _
-                                                          oderByDic(
+                                                          orderByDic(
                                                               internalResult.Positions(key.ToString).MangelUID) _
                                                               ("beginndatum") _
                                                       _
-                                                       & oderByDic(
+                                                       & orderByDic(
                                                            internalResult.Positions(key.ToString).MangelUID) _
                                                            ("auftragsnummer") _
                                                       ).ToList
