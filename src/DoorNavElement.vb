@@ -71,7 +71,7 @@ Public Class DoorNavElement
     Public Function ContainsCam(cam As Cam360) As Boolean
         ' A Nothing camera is never contained.
         If Not cam Is Nothing Then
-            Return Me.ContainsCam(CStr(cam.RKVID))
+            Return Me.ContainsCam(cam.RKVID)
         Else
             Return False
         End If
